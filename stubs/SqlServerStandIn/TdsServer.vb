@@ -42,7 +42,9 @@ Public Class TdsServer
         thConnection.Start()
       Loop
     Catch ex As SocketException
-      ' The listener was stopped.
+      ' The listener was stopped while waiting.
+    Catch ex As InvalidOperationException
+      ' The listener was stopped between two connections.
     End Try
   End Sub
 
