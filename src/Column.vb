@@ -54,7 +54,7 @@ Public Class Column
     ' Boolean makes Parse throw.
     For Each xaAttribute As XmlAttribute In xeElement.Attributes
 
-      Select Case xaAttribute.Name.ToLower
+      Select Case xaAttribute.Name.ToLowerInvariant
         Case "fieldname"
           cResult.FieldName = xaAttribute.Value
         Case "fieldtype"

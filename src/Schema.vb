@@ -414,11 +414,11 @@ Public MustInherit Class Schema
           Dim blnColumnMatches As Boolean = CompareColumn(cLocal, cRequired)
           Dim blnDefaultMatches As Boolean = CompareDefaults(cLocal, cRequired)
 
-          ' Order matters. When the default also changes, the old one is dropped before the alter
-          ' and the new one is created on the altered column. When only the definition differs,
-          ' the existing default stays in place.
+          ' Order matters. The old default is dropped before the alter, since SQL Server refuses to
+          ' alter the type of a column that a default is bound to, and the target's default is
+          ' created on the altered column.
           If Not blnColumnMatches OrElse Not blnDefaultMatches Then
-            If Not blnDefaultMatches Then
+            If Not blnDefaultMatches OrElse Not blnColumnMatches Then
               If cLocal.DefaultValue IsNot Nothing Then
                 ' Uses the local table and column so that the existing constraint is the one
                 ' dropped.
@@ -430,7 +430,7 @@ Public MustInherit Class Schema
               lstScript.Add(modDatabase.GenerateAlterColumn(tRequired.TableName, cRequired) & ";")
             End If
 
-            If Not blnDefaultMatches Then
+            If Not blnDefaultMatches OrElse Not blnColumnMatches Then
               If cRequired.DefaultValue IsNot Nothing Then
                 lstScript.Add(modDatabase.GenerateAddDefaultConstraint(tRequired.TableName, cRequired) & ";")
               End If

@@ -200,7 +200,7 @@ WHERE [CONSTRAINT_TYPE] = 'PRIMARY KEY' AND [TABLE_SCHEMA] = 'dbo' AND [TABLE_NA
 	''' <param name="cColumn">Column descriptor.</param>
 	''' <returns></returns>
 	Friend Function GenerateAddColumn(ByVal strTableName As String, ByVal cColumn As Column)
-		Dim strFieldType As String = $"ALTER TABLE [{EscapeName(strTableName)}] ADD [{EscapeName(cColumn.FieldName)}] [{EscapeName(cColumn.FieldType.ToUpper())}]"
+		Dim strFieldType As String = $"ALTER TABLE [{EscapeName(strTableName)}] ADD [{EscapeName(cColumn.FieldName)}] [{EscapeName(cColumn.FieldType.ToUpperInvariant())}]"
 		' Two values give precision and scale, so decimal with 18 and 2 becomes "(18,2)".
 		If cColumn.FieldTypeParam1.HasValue And cColumn.FieldTypeParam2.HasValue Then
 			strFieldType &= $"({cColumn.FieldTypeParam1.Value},{cColumn.FieldTypeParam2.Value})"
@@ -214,11 +214,12 @@ WHERE [CONSTRAINT_TYPE] = 'PRIMARY KEY' AND [TABLE_SCHEMA] = 'dbo' AND [TABLE_NA
 			End If
 		End If
 
-		' NOT NULL is used only with a default, because SQL Server refuses to add a NOT NULL
-		' column without a default to a table that already has rows.
+		' NOT NULL is used only with a default or an identity, because SQL Server refuses to add a
+		' NOT NULL column without a default to a table that already has rows, and refuses IDENTITY on a
+		' nullable column.
 		If cColumn.IsNullable Then
 			strFieldType &= " NULL"
-		ElseIf Not cColumn.DefaultValue Is Nothing Then
+		ElseIf Not cColumn.DefaultValue Is Nothing OrElse cColumn.IsIdentity Then
 			strFieldType &= " NOT NULL"
 		Else
 			strFieldType &= " NULL"
@@ -247,7 +248,7 @@ WHERE [CONSTRAINT_TYPE] = 'PRIMARY KEY' AND [TABLE_SCHEMA] = 'dbo' AND [TABLE_NA
 	Friend Function GenerateAlterColumn(ByVal strTableName As String, ByVal cColumn As Column) As String
 		' Defaults are not part of this statement. They are changed through the default constraint
 		' generators below.
-		Dim strFieldType As String = $"ALTER TABLE [{EscapeName(strTableName)}] ALTER COLUMN [{EscapeName(cColumn.FieldName)}] [{EscapeName(cColumn.FieldType.ToUpper())}]"
+		Dim strFieldType As String = $"ALTER TABLE [{EscapeName(strTableName)}] ALTER COLUMN [{EscapeName(cColumn.FieldName)}] [{EscapeName(cColumn.FieldType.ToUpperInvariant())}]"
 		If cColumn.FieldTypeParam1.HasValue And cColumn.FieldTypeParam2.HasValue Then
 			strFieldType &= $"({cColumn.FieldTypeParam1.Value},{cColumn.FieldTypeParam2.Value})"
 		ElseIf cColumn.FieldTypeParam1.HasValue And Not cColumn.FieldTypeParam2.HasValue Then
@@ -260,6 +261,8 @@ WHERE [CONSTRAINT_TYPE] = 'PRIMARY KEY' AND [TABLE_SCHEMA] = 'dbo' AND [TABLE_NA
 
 		If cColumn.IsNullable Then
 			strFieldType &= " NULL"
+		Else
+			strFieldType &= " NOT NULL"
 		End If
 
 		If cColumn.IsIdentity Then
@@ -279,7 +282,7 @@ WHERE [CONSTRAINT_TYPE] = 'PRIMARY KEY' AND [TABLE_SCHEMA] = 'dbo' AND [TABLE_NA
 		Dim strFieldType As String
 		Dim lstElements As New List(Of String)()
 		For Each c As Column In tTable.Columns
-			strFieldType = $"[{EscapeName(c.FieldName)}] [{EscapeName(c.FieldType.ToUpper())}]"
+			strFieldType = $"[{EscapeName(c.FieldName)}] [{EscapeName(c.FieldType.ToUpperInvariant())}]"
 			If c.FieldTypeParam1.HasValue And c.FieldTypeParam2.HasValue Then
 				strFieldType &= $"({c.FieldTypeParam1.Value},{c.FieldTypeParam2.Value})"
 			ElseIf c.FieldTypeParam1.HasValue And Not c.FieldTypeParam2.HasValue Then

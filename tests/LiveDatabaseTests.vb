@@ -87,7 +87,7 @@ Public Class LiveDatabaseTests
         Dim lstScripts As List(Of String) = Schema.GenerateUpgradeScripts(scConnection, stTransaction, dTarget, lstChangeLog)
 
         Assert.Equal({
-          "ALTER TABLE [Customer] ALTER COLUMN [Name] [NVARCHAR](100);",
+          "ALTER TABLE [Customer] ALTER COLUMN [Name] [NVARCHAR](100) NOT NULL;",
           $"ALTER TABLE [Customer] DROP CONSTRAINT [{dBefore.Tables(0).Columns(4).DefaultValueConstraintName}];",
           "ALTER TABLE [Customer] ADD DEFAULT 'xyz' FOR [Status];",
           "ALTER TABLE [Customer] ADD [Email] [NVARCHAR](200) NULL;",

@@ -58,6 +58,23 @@ Public Class SchemaXmlTests
   End Sub
 
   <Fact>
+  Public Sub TurkishCultureLoadsAndScriptsTheSame()
+    ' Under Turkish casing "IsNullable" lowers to a dotless i and "int" uppers to a dotted I.
+    Dim dSchema As Database = TwoTableSchema()
+    Dim strXml As String = Schema.SaveSchemaXmlString(dSchema)
+    Dim lstScripts As List(Of String) = Schema.GenerateUpgradeScripts(New Database, dSchema)
+    Dim ciCulture As CultureInfo = CultureInfo.CurrentCulture
+    CultureInfo.CurrentCulture = New CultureInfo("tr-TR")
+    Try
+      Dim dLoaded As Database = Schema.LoadSchemaFromString(strXml)
+      Assert.Equal(Describe(dSchema), Describe(dLoaded))
+      Assert.Equal(lstScripts, Schema.GenerateUpgradeScripts(New Database, dLoaded))
+    Finally
+      CultureInfo.CurrentCulture = ciCulture
+    End Try
+  End Sub
+
+  <Fact>
   Public Sub HandWrittenXmlLoadsWhateverTheLetterCase()
     Dim strXml As String = "<database><Tables><!-- note --><TABLE NAME=""Item"">" &
       "<columns><COLUMN fieldname=""Sku"" FIELDTYPE=""varchar"" FieldTypeParam1=""20"" isnullable=""true"" Unknown=""x"" />" &

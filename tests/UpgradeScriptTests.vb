@@ -33,7 +33,7 @@ Public Class UpgradeScriptTests
     Dim lstScripts As List(Of String) = Schema.GenerateUpgradeScripts(dCurrent, dTarget, lstChangeLog)
 
     Assert.Equal({
-      "ALTER TABLE [Customer] ALTER COLUMN [Name] [NVARCHAR](100);",
+      "ALTER TABLE [Customer] ALTER COLUMN [Name] [NVARCHAR](100) NOT NULL;",
       "ALTER TABLE [Customer] DROP CONSTRAINT [DF_Status];",
       "ALTER TABLE [Customer] ALTER COLUMN [Status] [NVARCHAR](20) NULL;",
       "ALTER TABLE [Customer] ADD DEFAULT 'open' FOR [Status];",
@@ -67,20 +67,23 @@ Public Class UpgradeScriptTests
 
   <Fact>
   Public Sub ColumnDefinitionChangesAreAltered()
-    ' Another type, identity on one side only, or a narrower local size each alter the column.
+    ' Another type, identity on one side only, or a narrower local size each alter the column;
+    ' a bound default is dropped first and created again.
     Dim dCurrent As Database = OneTable("T", {},
-      New Column With {.FieldName = "A", .FieldType = "int"},
+      New Column With {.FieldName = "A", .FieldType = "int", .DefaultValue = "0", .DefaultValueConstraintName = "DF_A"},
       New Column With {.FieldName = "B", .FieldType = "int", .IsIdentity = True},
       New Column With {.FieldName = "C", .FieldType = "decimal", .FieldTypeParam1 = 10, .FieldTypeParam2 = 2})
     Dim dTarget As Database = OneTable("T", {},
-      New Column With {.FieldName = "A", .FieldType = "bigint"},
+      New Column With {.FieldName = "A", .FieldType = "bigint", .DefaultValue = "0"},
       New Column With {.FieldName = "B", .FieldType = "int"},
       New Column With {.FieldName = "C", .FieldType = "decimal", .FieldTypeParam1 = 10, .FieldTypeParam2 = 4})
 
     Assert.Equal({
-      "ALTER TABLE [T] ALTER COLUMN [A] [BIGINT];",
-      "ALTER TABLE [T] ALTER COLUMN [B] [INT];",
-      "ALTER TABLE [T] ALTER COLUMN [C] [DECIMAL](10,4);"},
+      "ALTER TABLE [T] DROP CONSTRAINT [DF_A];",
+      "ALTER TABLE [T] ALTER COLUMN [A] [BIGINT] NOT NULL;",
+      "ALTER TABLE [T] ADD DEFAULT '0' FOR [A];",
+      "ALTER TABLE [T] ALTER COLUMN [B] [INT] NOT NULL;",
+      "ALTER TABLE [T] ALTER COLUMN [C] [DECIMAL](10,4) NOT NULL;"},
       Schema.GenerateUpgradeScripts(dCurrent, dTarget))
   End Sub
 
@@ -96,7 +99,8 @@ Public Class UpgradeScriptTests
 
   <Fact>
   Public Sub AddedColumnsAndTablesEscapeNamesAndDefaults()
-    ' NOT NULL goes with a default only when a column is added, since the table may have rows.
+    ' NOT NULL goes with a default or an identity only when a column is added, since the table may
+    ' have rows.
     Dim dTarget As Database = OneTable("a]b", {"x]y"},
       New Column With {.FieldName = "x]y", .FieldType = "int", .IsIdentity = True},
       New Column With {.FieldName = "Who", .FieldType = "nvarchar", .FieldTypeParam1 = 20, .DefaultValue = "O'Brien"},
@@ -104,8 +108,9 @@ Public Class UpgradeScriptTests
 
     Assert.Equal({"CREATE TABLE [a]]b] ([x]]y] [INT] NOT NULL IDENTITY(1,1), [Who] [NVARCHAR](20) NOT NULL DEFAULT 'O''Brien', [Plain] [INT] NOT NULL, PRIMARY KEY CLUSTERED ([x]]y] ASC));"},
                  Schema.GenerateUpgradeScripts(New Database, dTarget))
-    Assert.Equal({"ALTER TABLE [a]]b] ADD [Who] [NVARCHAR](20) NOT NULL DEFAULT 'O''Brien';", "ALTER TABLE [a]]b] ADD [Plain] [INT] NULL;"},
-                 Schema.GenerateUpgradeScripts(OneTable("a]b", {"x]y"}, dTarget.Tables(0).Columns(0)), dTarget))
+    Assert.Equal({"ALTER TABLE [a]]b] ADD [x]]y] [INT] NOT NULL IDENTITY(1,1);", "ALTER TABLE [a]]b] ADD [Who] [NVARCHAR](20) NOT NULL DEFAULT 'O''Brien';",
+                  "ALTER TABLE [a]]b] ADD [Plain] [INT] NULL;"},
+                 Schema.GenerateUpgradeScripts(OneTable("a]b", {"x]y"}), dTarget))
   End Sub
 
 End Class
