@@ -418,22 +418,18 @@ Public MustInherit Class Schema
           ' alter the type of a column that a default is bound to, and the target's default is
           ' created on the altered column.
           If Not blnColumnMatches OrElse Not blnDefaultMatches Then
-            If Not blnDefaultMatches OrElse Not blnColumnMatches Then
-              If cLocal.DefaultValue IsNot Nothing Then
-                ' Uses the local table and column so that the existing constraint is the one
-                ' dropped.
-                lstScript.Add(modDatabase.GenerateDropDefaultConstraint(tLocal.TableName, cLocal) & ";")
-              End If
+            If cLocal.DefaultValue IsNot Nothing Then
+              ' Uses the local table and column so that the existing constraint is the one
+              ' dropped.
+              lstScript.Add(modDatabase.GenerateDropDefaultConstraint(tLocal.TableName, cLocal) & ";")
             End If
 
             If Not blnColumnMatches Then
               lstScript.Add(modDatabase.GenerateAlterColumn(tRequired.TableName, cRequired) & ";")
             End If
 
-            If Not blnDefaultMatches OrElse Not blnColumnMatches Then
-              If cRequired.DefaultValue IsNot Nothing Then
-                lstScript.Add(modDatabase.GenerateAddDefaultConstraint(tRequired.TableName, cRequired) & ";")
-              End If
+            If cRequired.DefaultValue IsNot Nothing Then
+              lstScript.Add(modDatabase.GenerateAddDefaultConstraint(tRequired.TableName, cRequired) & ";")
             End If
           End If
 
