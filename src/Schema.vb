@@ -497,7 +497,7 @@ Public MustInherit Class Schema
     ' With no local key, only the create is emitted.
     If blnPrimaryKeyMismatch Then
       If tLocal.PrimaryKeys IsNot Nothing AndAlso tLocal.PrimaryKeys.Count > 0 Then
-        lstScript.Add(modDatabase.GenerateDropPrimareKeyConstraint(tLocal) & ";")
+        lstScript.Add(modDatabase.GenerateDropPrimaryKeyConstraint(tLocal) & ";")
       End If
 
       If tRequired.PrimaryKeys IsNot Nothing AndAlso tRequired.PrimaryKeys.Count > 0 Then

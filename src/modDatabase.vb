@@ -332,7 +332,7 @@ WHERE [CONSTRAINT_TYPE] = 'PRIMARY KEY' AND [TABLE_SCHEMA] = 'dbo' AND [TABLE_NA
 	''' </summary>
 	''' <param name="tTable">Table descriptor.</param>
 	''' <returns></returns>
-	Friend Function GenerateDropPrimareKeyConstraint(ByVal tTable As Table) As String
+	Friend Function GenerateDropPrimaryKeyConstraint(ByVal tTable As Table) As String
 		' Needs PrimaryKeyConstraint to be set, as returned by GetTablePrimaryKeyConstraint.
 		Return $"ALTER TABLE [{EscapeName(tTable.TableName)}] DROP CONSTRAINT [{EscapeName(tTable.PrimaryKeyConstraint)}]"
 	End Function
