@@ -200,17 +200,17 @@ WHERE [CONSTRAINT_TYPE] = 'PRIMARY KEY' AND [TABLE_SCHEMA] = 'dbo' AND [TABLE_NA
 	''' <param name="cColumn">Column descriptor.</param>
 	''' <returns></returns>
 	Friend Function GenerateAddColumn(ByVal strTableName As String, ByVal cColumn As Column)
-		Dim strFieldType As String = $"ALTER TABLE [{EscapeName(strTableName)}] ADD [{EscapeName(cColumn.FieldName)}] [{EscapeName(cColumn.FieldType.ToUpperInvariant())}]"
+		Dim strCommand As String = $"ALTER TABLE [{EscapeName(strTableName)}] ADD [{EscapeName(cColumn.FieldName)}] [{EscapeName(cColumn.FieldType.ToUpperInvariant())}]"
 		' Two values give precision and scale, so decimal with 18 and 2 becomes "(18,2)".
 		If cColumn.FieldTypeParam1.HasValue And cColumn.FieldTypeParam2.HasValue Then
-			strFieldType &= $"({cColumn.FieldTypeParam1.Value},{cColumn.FieldTypeParam2.Value})"
+			strCommand &= $"({cColumn.FieldTypeParam1.Value},{cColumn.FieldTypeParam2.Value})"
 		ElseIf cColumn.FieldTypeParam1.HasValue And Not cColumn.FieldTypeParam2.HasValue Then
 			' -1 is the length SQL Server reports for MAX types, so nvarchar with -1 becomes
 			' "(MAX)".
 			If cColumn.FieldTypeParam1.Value = -1 Then
-				strFieldType &= "(MAX)"
+				strCommand &= "(MAX)"
 			Else
-				strFieldType &= $"({cColumn.FieldTypeParam1.Value})"
+				strCommand &= $"({cColumn.FieldTypeParam1.Value})"
 			End If
 		End If
 
@@ -218,25 +218,25 @@ WHERE [CONSTRAINT_TYPE] = 'PRIMARY KEY' AND [TABLE_SCHEMA] = 'dbo' AND [TABLE_NA
 		' NOT NULL column without a default to a table that already has rows, and refuses IDENTITY on a
 		' nullable column.
 		If cColumn.IsNullable Then
-			strFieldType &= " NULL"
+			strCommand &= " NULL"
 		ElseIf Not cColumn.DefaultValue Is Nothing OrElse cColumn.IsIdentity Then
-			strFieldType &= " NOT NULL"
+			strCommand &= " NOT NULL"
 		Else
-			strFieldType &= " NULL"
+			strCommand &= " NULL"
 		End If
 
 		If Not cColumn.DefaultValue Is Nothing Then
 			' The default is always emitted as a quoted literal with single quotes doubled, so
 			' O'Brien becomes 'O''Brien'.
-			strFieldType &= $" DEFAULT '{cColumn.DefaultValue.Replace("'", "''")}'"
+			strCommand &= $" DEFAULT '{cColumn.DefaultValue.Replace("'", "''")}'"
 		End If
 
 		' Seed 1, increment 1.
 		If cColumn.IsIdentity Then
-			strFieldType &= " IDENTITY(1,1)"
+			strCommand &= " IDENTITY(1,1)"
 		End If
 
-		Return strFieldType
+		Return strCommand
 	End Function
 
 	''' <summary>
@@ -248,28 +248,28 @@ WHERE [CONSTRAINT_TYPE] = 'PRIMARY KEY' AND [TABLE_SCHEMA] = 'dbo' AND [TABLE_NA
 	Friend Function GenerateAlterColumn(ByVal strTableName As String, ByVal cColumn As Column) As String
 		' Defaults are not part of this statement. They are changed through the default constraint
 		' generators below.
-		Dim strFieldType As String = $"ALTER TABLE [{EscapeName(strTableName)}] ALTER COLUMN [{EscapeName(cColumn.FieldName)}] [{EscapeName(cColumn.FieldType.ToUpperInvariant())}]"
+		Dim strCommand As String = $"ALTER TABLE [{EscapeName(strTableName)}] ALTER COLUMN [{EscapeName(cColumn.FieldName)}] [{EscapeName(cColumn.FieldType.ToUpperInvariant())}]"
 		If cColumn.FieldTypeParam1.HasValue And cColumn.FieldTypeParam2.HasValue Then
-			strFieldType &= $"({cColumn.FieldTypeParam1.Value},{cColumn.FieldTypeParam2.Value})"
+			strCommand &= $"({cColumn.FieldTypeParam1.Value},{cColumn.FieldTypeParam2.Value})"
 		ElseIf cColumn.FieldTypeParam1.HasValue And Not cColumn.FieldTypeParam2.HasValue Then
 			If cColumn.FieldTypeParam1.Value = -1 Then
-				strFieldType &= "(MAX)"
+				strCommand &= "(MAX)"
 			Else
-				strFieldType &= $"({cColumn.FieldTypeParam1.Value})"
+				strCommand &= $"({cColumn.FieldTypeParam1.Value})"
 			End If
 		End If
 
 		If cColumn.IsNullable Then
-			strFieldType &= " NULL"
+			strCommand &= " NULL"
 		Else
-			strFieldType &= " NOT NULL"
+			strCommand &= " NOT NULL"
 		End If
 
 		If cColumn.IsIdentity Then
-			strFieldType &= " IDENTITY(1,1)"
+			strCommand &= " IDENTITY(1,1)"
 		End If
 
-		Return strFieldType
+		Return strCommand
 	End Function
 
 	''' <summary>
@@ -279,36 +279,36 @@ WHERE [CONSTRAINT_TYPE] = 'PRIMARY KEY' AND [TABLE_SCHEMA] = 'dbo' AND [TABLE_NA
 	''' <returns></returns>
 	Friend Function GenerateAddTable(ByVal tTable As Table)
 		' Columns are emitted in list order, followed by the primary key clause.
-		Dim strFieldType As String
+		Dim strColumn As String
 		Dim lstElements As New List(Of String)()
 		For Each c As Column In tTable.Columns
-			strFieldType = $"[{EscapeName(c.FieldName)}] [{EscapeName(c.FieldType.ToUpperInvariant())}]"
+			strColumn = $"[{EscapeName(c.FieldName)}] [{EscapeName(c.FieldType.ToUpperInvariant())}]"
 			If c.FieldTypeParam1.HasValue And c.FieldTypeParam2.HasValue Then
-				strFieldType &= $"({c.FieldTypeParam1.Value},{c.FieldTypeParam2.Value})"
+				strColumn &= $"({c.FieldTypeParam1.Value},{c.FieldTypeParam2.Value})"
 			ElseIf c.FieldTypeParam1.HasValue And Not c.FieldTypeParam2.HasValue Then
 				If c.FieldTypeParam1.Value = -1 Then
-					strFieldType &= "(MAX)"
+					strColumn &= "(MAX)"
 				Else
-					strFieldType &= $"({c.FieldTypeParam1.Value})"
+					strColumn &= $"({c.FieldTypeParam1.Value})"
 				End If
 			End If
 
 			' NOT NULL is always allowed here, because a new table has no rows.
 			If c.IsNullable Then
-				strFieldType &= " NULL"
+				strColumn &= " NULL"
 			Else
-				strFieldType &= " NOT NULL"
+				strColumn &= " NOT NULL"
 			End If
 
 			If Not c.DefaultValue Is Nothing Then
-				strFieldType &= $" DEFAULT '{c.DefaultValue.Replace("'", "''")}'"
+				strColumn &= $" DEFAULT '{c.DefaultValue.Replace("'", "''")}'"
 			End If
 
 			If c.IsIdentity Then
-				strFieldType &= " IDENTITY(1,1)"
+				strColumn &= " IDENTITY(1,1)"
 			End If
 
-			lstElements.Add(strFieldType)
+			lstElements.Add(strColumn)
 		Next
 
 		Dim lstPrimaryKeys As New List(Of String)()
@@ -323,8 +323,7 @@ WHERE [CONSTRAINT_TYPE] = 'PRIMARY KEY' AND [TABLE_SCHEMA] = 'dbo' AND [TABLE_NA
 
 		' For example: CREATE TABLE [T] ([Id] [INT] NOT NULL IDENTITY(1,1), PRIMARY KEY CLUSTERED
 		' ([Id] ASC)).
-		strFieldType = $"CREATE TABLE [{EscapeName(tTable.TableName)}] ({String.Join(", ", lstElements.ToArray())})"
-		Return strFieldType
+		Return $"CREATE TABLE [{EscapeName(tTable.TableName)}] ({String.Join(", ", lstElements.ToArray())})"
 	End Function
 
 	''' <summary>
