@@ -573,12 +573,12 @@ Public MustInherit Class Schema
     ' BuildDatabaseUpgradeScript produces nothing for them.
     Dim dResult As New Database
 
-    For Each tDbBaseTable In dRequired.Tables
+    For Each tRequiredTable In dRequired.Tables
       Dim blnTableFound As Boolean = False
 
-      For Each tDbUpgradeTable As Table In dLocal.Tables
-        If tDbUpgradeTable.TableName.Equals(tDbBaseTable.TableName, StringComparison.OrdinalIgnoreCase) Then
-          dResult.Tables.Add(AdjustTableSchema(tDbUpgradeTable, tDbBaseTable))
+      For Each tLocalTable As Table In dLocal.Tables
+        If tLocalTable.TableName.Equals(tRequiredTable.TableName, StringComparison.OrdinalIgnoreCase) Then
+          dResult.Tables.Add(AdjustTableSchema(tLocalTable, tRequiredTable))
           blnTableFound = True
 
           Exit For
@@ -586,8 +586,8 @@ Public MustInherit Class Schema
       Next
 
       If Not blnTableFound Then
-        ' Re-create the base schema table if its not in the upgrade schema
-        dResult.Tables.Add(tDbBaseTable)
+        ' Re-create the required table if its not in the local schema
+        dResult.Tables.Add(tRequiredTable)
       End If
     Next
 
@@ -602,12 +602,12 @@ Public MustInherit Class Schema
 
     tResult.TableName = tRequired.TableName
 
-    For Each cDbBaseColumn In tRequired.Columns
+    For Each cRequiredColumn In tRequired.Columns
       Dim blnColumnFound As Boolean = False
 
-      For Each cDbUpgradeColumn In tLocal.Columns
-        If cDbUpgradeColumn.FieldName.Equals(cDbBaseColumn.FieldName, StringComparison.OrdinalIgnoreCase) Then
-          tResult.Columns.Add(AdjustColumnSchema(cDbUpgradeColumn, cDbBaseColumn))
+      For Each cLocalColumn In tLocal.Columns
+        If cLocalColumn.FieldName.Equals(cRequiredColumn.FieldName, StringComparison.OrdinalIgnoreCase) Then
+          tResult.Columns.Add(AdjustColumnSchema(cLocalColumn, cRequiredColumn))
           blnColumnFound = True
 
           Exit For
@@ -615,8 +615,8 @@ Public MustInherit Class Schema
       Next
 
       If Not blnColumnFound Then
-        ' Re-create the base column if its not in the upgrade table
-        tResult.Columns.Add(cDbBaseColumn)
+        ' Re-create the required column if its not in the local table
+        tResult.Columns.Add(cRequiredColumn)
       End If
     Next
 
