@@ -199,7 +199,7 @@ WHERE [CONSTRAINT_TYPE] = 'PRIMARY KEY' AND [TABLE_SCHEMA] = 'dbo' AND [TABLE_NA
 	''' <param name="strTableName">Table name.</param>
 	''' <param name="cColumn">Column descriptor.</param>
 	''' <returns></returns>
-	Friend Function GenerateAddColumn(ByVal strTableName As String, ByVal cColumn As Column)
+	Friend Function GenerateAddColumn(ByVal strTableName As String, ByVal cColumn As Column) As String
 		Dim strCommand As String = $"ALTER TABLE [{EscapeName(strTableName)}] ADD [{EscapeName(cColumn.FieldName)}] [{EscapeName(cColumn.FieldType.ToUpperInvariant())}]"
 		' Two values give precision and scale, so decimal with 18 and 2 becomes "(18,2)".
 		If cColumn.FieldTypeParam1.HasValue And cColumn.FieldTypeParam2.HasValue Then
@@ -277,7 +277,7 @@ WHERE [CONSTRAINT_TYPE] = 'PRIMARY KEY' AND [TABLE_SCHEMA] = 'dbo' AND [TABLE_NA
 	''' </summary>
 	''' <param name="tTable">Table descriptor.</param>
 	''' <returns></returns>
-	Friend Function GenerateAddTable(ByVal tTable As Table)
+	Friend Function GenerateAddTable(ByVal tTable As Table) As String
 		' Columns are emitted in list order, followed by the primary key clause.
 		Dim strColumn As String
 		Dim lstElements As New List(Of String)()
