@@ -55,7 +55,7 @@ Public MustInherit Class Schema
       ayBytes = msStream.ToArray
     End Using
 
-    SaveSchemaXmlString = System.Text.Encoding.UTF8.GetString(ayBytes)
+    SaveSchemaXmlString = Encoding.UTF8.GetString(ayBytes)
   End Function
 
   Public Shared Sub SaveSchema(dDatabase As Database, sStream As Stream)
