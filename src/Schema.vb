@@ -151,7 +151,7 @@ Public MustInherit Class Schema
 
   End Function
 
-  ' Compares the tables in two databases to produce the 'most-inclusive' schema possible (ie. with all columns).  Intended for use to upgrade a production database to contain the most-inclusive schema in the even that other environments are not the same as live.
+  ' Compares the tables in two databases to produce the 'most-inclusive' schema possible (ie. with all columns).  Intended for use to upgrade a production database to contain the most-inclusive schema in the event that other environments are not the same as live.
   Public Shared Function CombineSchema(dDatabase1 As Database, dDatabase2 As Database) As Database
 
     Dim dResult As Database = New Database
@@ -509,7 +509,7 @@ Public MustInherit Class Schema
 
   End Function
 
-  ' Checks column datatypes (for equivilence)
+  ' Checks column datatypes (for equivalence)
   Private Shared Function CompareColumn(ByVal cLocal As Column, ByVal cRequired As Column) As Boolean
 
     ' We assume that decimal and money / smallmoney are the same
@@ -566,7 +566,7 @@ Public MustInherit Class Schema
 
   End Function
 
-  ' Compares the tables in two databases to produce the lowest common decomonator (ie. a database that contains identical columns to the required database schema)
+  ' Compares the tables in two databases to produce the lowest common denominator (ie. a database that contains identical columns to the required database schema)
   Private Shared Function AdjustDatabaseSchema(ByVal dLocal As Database, ByVal dRequired As Database) As Database
 
     ' The result has exactly dRequired's tables. Local tables it doesn't name are left out, so
@@ -627,7 +627,7 @@ Public MustInherit Class Schema
     Return tResult
   End Function
 
-  ' Compares the two columns to produce the 'least common decomonator' column definition
+  ' Compares the two columns to produce the 'least common denominator' column definition
   Private Shared Function AdjustColumnSchema(ByVal cLocal As Column, ByVal cRequired As Column) As Column
 
     ' Keeps the local column from narrowing: nullable stays nullable and a larger local size is
